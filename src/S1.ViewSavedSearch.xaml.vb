@@ -1,7 +1,7 @@
-Imports TORTERIO.XMLStructure
+Imports ISH.XMLStructure
 Imports Microsoft.Practices.Prism.Commands
 Imports System.Windows.Controls
-Imports TORTERIO.XMLStructure.SearchExpressions
+Imports ISH.XMLStructure.SearchExpressions
 
 
 ''' <summary>

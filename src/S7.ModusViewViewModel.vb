@@ -1,9 +1,9 @@
-Imports TORTERIO
-Imports TORTERIO.XMLStructure
+Imports ISH
+Imports ISH.XMLStructure
 Imports Microsoft.Practices.Prism.Commands
 Imports Microsoft.Practices.Unity
 Imports System.Data
-Imports TORTERIO.XMLStructure.SearchExpressions
+Imports ISH.XMLStructure.SearchExpressions
 
 
 ''' <summary>
@@ -13,17 +13,17 @@ Imports TORTERIO.XMLStructure.SearchExpressions
 Public Class ModusViewViewModel
     Inherits DOX.Framework.Core.DialogViewModel
 
-    Private m_SecPolicy As TORTERIOPlugIn.DRARALIOSecurityPolicy
+    Private m_SecPolicy As Global.ISHPlugIn.LROOESecurityPolicy
 
-    Sub New(ds As TORTERIODataSource)
+    Sub New(ds As ISHDataSource)
         Me.m_ds = ds
         ' The policy is read once here, so a level change while the dialog is open is not seen
         ' by OnCanEdit or OnCanDelete.
-        Me.m_SecPolicy = TORTERIOPlugIn.DRARALIOSecurityProvider.GetInheritedSecPolicy("StartSeite")
+        Me.m_SecPolicy = Global.ISHPlugIn.LROOESecurityProvider.GetInheritedSecPolicy("StartSeite")
         ' A private container holding the data source is handed to every edit dialog created
         ' below.
         Me.m_Container = New Microsoft.Practices.Unity.UnityContainer()
-        Me.m_Container.RegisterInstance(Of TORTERIODataSource)(ds)
+        Me.m_Container.RegisterInstance(Of ISHDataSource)(ds)
         LoadModi()
     End Sub
 
