@@ -5,22 +5,26 @@ Imports ISH.Forms
 
 Namespace ISHPlugIn
     ''' <summary>
-    ''' Entry point the host loads through the assembly attribute above. It offers no form of its
-    ''' own, only the placeholder search.
+    ''' Entry point the host loads through the assembly attribute above. It offers the DataSearch
+    ''' screen and the four searches, all on the active project's default data source.
     ''' </summary>
     Public Class Plugin
         Implements ISH.Forms.ISHPlugIn
 
         Public Function CreateForm(Parameter As Object) As Object Implements ISH.Forms.ISHPlugIn.CreateForm
-            Return Nothing
+            Return New DataSearchMain(ISH.XMLStructure.XMLProject.ActiveProject.DefaultDataSource)
         End Function
 
         ''' <summary>
-        ''' Returns a single menu entry, which wraps EmptyProvider.
+        ''' Returns one menu entry per search provider. DataSearchMain puts EmptyProvider first itself.
         ''' </summary>
         Public Function GetMenuEntry() As System.Collections.Generic.List(Of Object) Implements ISH.Forms.ISHPlugIn.GetMenuEntry
+            Dim ds = ISH.XMLStructure.XMLProject.ActiveProject.DefaultDataSource
             Dim li As New List(Of Object)
-            li.Add(New ISH.Search.SearchPlugin(New EmptyProvider))
+            li.Add(New ISH.Search.SearchPlugin(New RaumdatenProvider(ds)))
+            li.Add(New ISH.Search.SearchPlugin(New FullSearchProvider(ds)))
+            li.Add(New ISH.Search.SearchPlugin(New TestSearchProvider(ds)))
+            li.Add(New ISH.Search.SearchPlugin(New DocSearchProvider(ds)))
             Return li
         End Function
 
