@@ -36,8 +36,8 @@ Public Class DocSearchProvider
     End Sub
 
     ''' <summary>
-    ''' Search reads this list by position (index 9). Inserting, removing or reordering entries
-    ''' changes which parameter it reads there.
+    ''' Search reads this list by position (index 10, datum_erinnerung). Inserting, removing or reordering
+    ''' entries changes which parameter it reads there.
     ''' </summary>
     Private Sub AddParameters()
         m_Parameters = New List(Of ISearchParameter)
@@ -87,12 +87,12 @@ Public Class DocSearchProvider
             ' passed together.
             Dim SQLWhereTupel = GetSQLWhere(Parameter, False, CreateParam)
             tSQLWHere = SQLWhereTupel.Item1
-            If Parameter.Item(9).Value <> Nothing Then
+            If Parameter.Item(10).Value <> Nothing Then
                 Dim val As Integer = 0
                 ' Wildcards are stripped before parsing, so "3*" is read as 3. Non-numeric
                 ' input adds no date condition.
-                Parameter.Item(9).Value = Parameter.Item(9).Value.ToString.Replace("*", "")
-                If Integer.TryParse(CStr(Parameter.Item(9).Value), val) Then
+                Parameter.Item(10).Value = Parameter.Item(10).Value.ToString.Replace("*", "")
+                If Integer.TryParse(CStr(Parameter.Item(10).Value), val) Then
                     ' A value of 3 keeps reminders dated from today up to three months ahead.
                     ' The end date is embedded as text, which the query reads under "set
                     ' dateformat dmy".

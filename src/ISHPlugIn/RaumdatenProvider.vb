@@ -300,15 +300,15 @@ Namespace ISHPlugIn
 
 		''' <summary>
 		''' These are VB Like patterns, where '?' is one character and '*' is any run. A full
-		''' 22-character ID matches all five RKVID patterns, so a count query runs once per matching
+		''' 22-character ID matches all five rkv_id patterns, so a count query runs once per matching
 		''' pattern. The key with the highest count wins; on equal positive counts the earlier one
 		''' is kept. An empty pair means no pattern yielded rows.
 		''' </summary>
 		Public Overrides Function SearchStringMatchesSearchPattern(ByVal searchString As String) As KeyValuePair(Of String, String())
 			Dim tableDict As New Dictionary(Of String, String())
 
-			tableDict.Add("RKVID", {"??????-???-???-???-???", "??????-???-???-???-*", "??????-???-???-*", "??????-???-*", "??????-*"})
-			tableDict.Add("TSNR", {"*"})
+			tableDict.Add("rkv_id", {"??????-???-???-???-???", "??????-???-???-???-*", "??????-???-???-*", "??????-???-*", "??????-*"})
+			tableDict.Add("tuersnr", {"*"})
 
 			Dim res As KeyValuePair(Of String, String())
 			Dim tCounter As Integer = 0
@@ -357,11 +357,11 @@ Namespace ISHPlugIn
 			For Each param As ISearchParameter In Parameter
 				If param.Name = paramName Then
 					Select Case param.Name
-						Case "TSNR"
+						Case "tuersnr"
 							searchCol = "TUERSNR"
-						Case "RBNR"
+						Case "raumbuchnummer"
 							searchCol = "RAUMBUCHNUMMER"
-						Case "RKVID"
+						Case "rkv_id"
 							searchCol = "RKV_ID"
 						Case "NUTZUNG"
 							searchCol = "NUTZUNG"

@@ -1,4 +1,5 @@
 Imports ISH.PlugInLib
+Imports ISH.Search
 Imports ISH.XMLStructure
 Imports Secure.Interface
 
@@ -33,6 +34,24 @@ Public Module Host
             Return DirectCast(PlugInManager.Instance.SecurityProvider, SecurityProvider)
         End Get
     End Property
+
+    Public Function Provider(name As String) As ISearchProvider
+        Return PlugInManager.Instance.SearchProviders(name)
+    End Function
+
+    Public Function Param(searchProvider As ISearchProvider, name As String) As ISearchParameter
+        Return searchProvider.Parameters.First(Function(p) p.Name = name)
+    End Function
+
+    ''' <summary>The values bound in the last statement, by parameter name.</summary>
+    Public Function Bound() As Dictionary(Of String, Object)
+        Return Data.Statements.Last.Item2.ToDictionary(Function(p) p.ParameterName, Function(p) p.Value)
+    End Function
+
+    ''' <summary>The last statement with its white space folded.</summary>
+    Public Function LastSql() As String
+        Return Text.RegularExpressions.Regex.Replace(Data.Statements.Last.Item1, "\s+", " ")
+    End Function
 
     ''' <summary>Holds a table in the data source with the given columns (all text) and rows.</summary>
     Public Function Hold(name As String, columns As String(), ParamArray rows As Object()()) As DataTable
