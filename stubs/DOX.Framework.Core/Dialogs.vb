@@ -20,12 +20,6 @@ Namespace DOX.Framework.Core
         Public Event OK As EventHandler
         Public Event Cancel As EventHandler
 
-        Public ReadOnly Property DialogResult As Boolean
-            Get
-                Return m_DialogResult
-            End Get
-        End Property
-
         Public Sub OnPropertyChanged(name As String)
             RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(name))
         End Sub
