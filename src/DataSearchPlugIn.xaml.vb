@@ -117,8 +117,8 @@ Public Class DataSearchMain
         Try
             If m_RejectEvents Then Return
             ' Reselecting the provider that is already shown keeps the existing surface and its
-            ' results.
-            If Me.SurfaceVM?.Provider Is provider Then Return
+            ' results. After the panel was cleared, the same provider gets a new surface.
+            If Me.SurfaceVM?.Provider Is provider AndAlso dpSearch.Children.Count > 0 Then Return
             dpSearch.Children.Clear()
 
             ' The panel is cleared but SurfaceVM still refers to the previous provider.

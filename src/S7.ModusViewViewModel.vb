@@ -74,6 +74,8 @@ Public ReadOnly Property EditCommand() As DelegateCommand(Of Object)
 End Property
 Private Sub OnEdit(param As Object)
     Try
+        ' The row's edit button passes its row; that row is the one edited.
+        If param IsNot Nothing Then Me.SelectedModus = param
         If Me.SelectedModus IsNot Nothing Then
             Dim cdUID = Me.SelectedModus("UID")
             Dim sModName As String = Me.SelectedModus("Name").ToString
