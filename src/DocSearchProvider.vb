@@ -36,8 +36,8 @@ Public Class DocSearchProvider
     End Sub
 
     ''' <summary>
-    ''' Search reads this list by position (index 10, datum_erinnerung). Inserting, removing or reordering
-    ''' entries changes which parameter it reads there.
+    ''' Search reads this list by position (index 10, datum_erinnerung). Inserting, removing or
+    ''' reordering entries changes which parameter it reads there.
     ''' </summary>
     Private Sub AddParameters()
         m_Parameters = New List(Of ISearchParameter)
