@@ -59,19 +59,17 @@ Namespace DOX.Framework.Core
 
         Private WithEvents m_ViewModel As DialogViewModel
         Public ReadOnly Property UIPart As DialogUIPart
-        Public ReadOnly Property Container As IUnityContainer
 
-        Private Sub New(part As DialogUIPart, title As String, container As IUnityContainer)
+        Private Sub New(part As DialogUIPart, title As String)
             UIPart = part
             Me.Title = title
-            Me.Container = container
             Content = part
             AddHandler part.DialogClose, Sub() CloseWith(False)
             AddHandler part.DataContextChanged, Sub() m_ViewModel = part.ViewModel
         End Sub
 
         Public Shared Function CreateDialog(Of T As {DialogUIPart, New})(title As String, container As IUnityContainer) As FDialog
-            Return New FDialog(New T, title, container)
+            Return New FDialog(New T, title)
         End Function
 
         Private Sub CloseWith(result As Boolean)

@@ -23,9 +23,8 @@ Namespace ISH.BLL
     End Class
 
     Public Class FMRKVLayer
-        Public Shared ReadOnly Property DwfNames As New Dictionary(Of String, String())
         Public Shared Function GetDwfNames(ds As ISHDataSource, rkvId As String) As String()
-            Return If(DwfNames.ContainsKey(rkvId), DwfNames(rkvId), New String() {})
+            Return New String() {}
         End Function
     End Class
 
@@ -218,10 +217,8 @@ End Namespace
 Namespace ISH.BLL.Documents
     Public Class DocumentHelper
         Public Shared Property ExcludedCatIdsString As String = "0"
-        Public Shared ReadOnly Property OpenedDocuments As New List(Of Integer)
-        ''' <summary>Remembers the document; no editor is started here.</summary>
+        ''' <summary>No editor is started here.</summary>
         Public Shared Function OpenDocumentForEdit(docId As Integer, ds As ISHDataSource) As Process
-            OpenedDocuments.Add(docId)
             Return Nothing
         End Function
     End Class

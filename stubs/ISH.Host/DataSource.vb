@@ -76,9 +76,7 @@ Namespace ISH.ISH2DEngine.ISHGraphObjects
         Public Property Name As String = String.Empty
         Public Property RKVId As String = String.Empty
         Public Property AttachedObjects As ISHGraphNode
-        Public Property IsSelected As Boolean
         Public Sub SelectMe(addToSelection As Boolean)
-            IsSelected = True
         End Sub
     End Class
 End Namespace

@@ -17,17 +17,9 @@ Namespace ISH.Forms
             Liegenschaften
         End Enum
         Public Sub New(area As Areas, className As String, name As String, resourceName As String, iconName As String, version As String, versionDate As String, author As String)
-            Me.Area = area
             Me.ClassName = className
-            Me.Name = name
-            Me.ResourceName = resourceName
-            Me.IconName = iconName
         End Sub
-        Public ReadOnly Property Area As Areas
         Public ReadOnly Property ClassName As String
-        Public ReadOnly Property Name As String
-        Public ReadOnly Property ResourceName As String
-        Public ReadOnly Property IconName As String
     End Class
 End Namespace
 
@@ -39,8 +31,6 @@ Namespace ISH.PlugInLib
         Public Shared Property Instance As PlugInManager
         Public Property SecurityProvider As Secure.Interface.ISecurityProvider
         Public ReadOnly Property SearchProviders As New Dictionary(Of String, ISearchProvider)
-        ''' <summary>Answers of QueryInformation by query text; unknown queries get an empty text.</summary>
-        Public ReadOnly Property Information As New Dictionary(Of String, Object)
         ''' <summary>Every call to the drawing, as "Method:argument".</summary>
         Public ReadOnly Property Calls As New List(Of String)
 
@@ -63,7 +53,7 @@ Namespace ISH.PlugInLib
 
         Public Function QueryInformation(query As String, target As String, sender As String) As Object
             Calls.Add("QueryInformation:" & query)
-            Return If(Information.ContainsKey(query), Information(query), String.Empty)
+            Return String.Empty
         End Function
 
         ''' <summary>Makes the opened plan the current document.</summary>

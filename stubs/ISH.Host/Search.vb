@@ -102,12 +102,10 @@ Namespace ISH.Search
         Public Sub New(name As String, displayName As String, dataType As Type, Optional isVisible As Boolean = True)
             Me.Name = name
             Me.DisplayName = displayName
-            Me.DataType = dataType
             Me.IsVisible = isVisible
         End Sub
         Public Property Name As String
         Public Property DisplayName As String
-        Public Property DataType As Type
         Public Property IsVisible As Boolean
         Public Property Format As String = String.Empty
     End Class
@@ -134,9 +132,7 @@ Namespace ISH.Search
         Public Sub New(name As String, rkvId As String, elementType As Object)
             Me.Name = name
             Me.RkvId = rkvId
-            Me.ElementType = elementType
         End Sub
-        Public Property ElementType As Object
         Public Property Name As String Implements IAttachedBase.Name
         Public Property ElementCommand As System.Windows.Input.ICommand Implements IAttachedBase.ElementCommand
         Public Property RkvId As String Implements IRKVElement.RkvId
@@ -210,10 +206,8 @@ Namespace ISH.Search
     End Class
 
     Public Interface ISearchProvider
-        ReadOnly Property Id As Guid
         ReadOnly Property Name As String
         ReadOnly Property DisplayName As String
-        ReadOnly Property Description As String
         ReadOnly Property Parameters As List(Of ISearchParameter)
         ReadOnly Property IsPlanHighlightEnabled As Boolean
         Property EnablePlanHighlighting As Boolean
@@ -238,11 +232,6 @@ Namespace ISH.Search
         Protected m_ItemIDColumn As String
         Protected m_ItemTitleColumn As String
 
-        Public ReadOnly Property Id As Guid Implements ISearchProvider.Id
-            Get
-                Return m_Id
-            End Get
-        End Property
         Public ReadOnly Property Name As String Implements ISearchProvider.Name
             Get
                 Return m_Name
@@ -251,11 +240,6 @@ Namespace ISH.Search
         Public ReadOnly Property DisplayName As String Implements ISearchProvider.DisplayName
             Get
                 Return m_DisplayName
-            End Get
-        End Property
-        Public ReadOnly Property Description As String Implements ISearchProvider.Description
-            Get
-                Return m_Description
             End Get
         End Property
         Public ReadOnly Property Parameters As List(Of ISearchParameter) Implements ISearchProvider.Parameters
