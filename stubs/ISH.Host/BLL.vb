@@ -110,7 +110,7 @@ Namespace ISH.BLL
 
         Public Shared Sub DeleteFilter(ds As ISHDataSource, filterUid As String)
             For Each r In Rows(ds, Filters).Where(Function(f) f("UID").ToString = filterUid)
-                r.Delete()
+                Table(ds, Filters).Rows.Remove(r)
             Next
             FMDataSearch.DeleteFilterValue(ds, New Guid(filterUid))
         End Sub
@@ -126,7 +126,7 @@ Namespace ISH.BLL
 
         Public Shared Sub DeleteModus(ds As ISHDataSource, modusUid As String)
             For Each r In Rows(ds, Modi).Where(Function(m) m("UID").ToString = modusUid)
-                r.Delete()
+                Table(ds, Modi).Rows.Remove(r)
             Next
         End Sub
 
@@ -184,8 +184,9 @@ Namespace ISH.BLL
         End Function
 
         Public Shared Sub DeleteFilterValue(ds As ISHDataSource, filterUid As Guid)
-            For Each r In FMStartPage.Table(ds, FMStartPage.Values).Rows.Cast(Of DataRow).Where(Function(v) v("FilterUID").Equals(filterUid)).ToList
-                r.Delete()
+            Dim t = FMStartPage.Table(ds, FMStartPage.Values)
+            For Each r In t.Rows.Cast(Of DataRow).Where(Function(v) v("FilterUID").Equals(filterUid)).ToList
+                t.Rows.Remove(r)
             Next
         End Sub
 
