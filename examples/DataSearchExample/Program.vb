@@ -43,6 +43,7 @@ Module Program
                 Dim pair = arg.Split({"="c}, 2)
                 searched.Parameters.First(Function(p) p.Name = pair(0)).Value = pair(1)
             Next
+            Dim sentBefore = ds.Statements.Count
             Dim result = DataSearch.Core.ISHPlugIn.ProviderSearch.Search(searched)
             If result Is Nothing Then
                 Console.WriteLine("No result.")
@@ -54,6 +55,10 @@ Module Program
                 Console.WriteLine(String.Join(vbTab, columns.Select(Function(c) entry.GetValue(c))))
             Next
             Console.WriteLine($"{result.Count} row(s)")
+            ' The stand-in data source doesn't filter; these are the values the server would filter by.
+            Dim sent = ds.Statements.Skip(sentBefore).SelectMany(Function(s) s.Item2).
+                Where(Function(p) p.Value IsNot Nothing AndAlso p.Value IsNot DBNull.Value AndAlso p.Value.ToString <> "")
+            Console.WriteLine("Sent to the data source: " & String.Join(" ", sent.Select(Function(p) $"{p.ParameterName}={p.Value}")))
             Return 0
         Catch ex As Exception
             Console.WriteLine("Error: " & ex.Message.Split({vbCr, vbLf}, StringSplitOptions.RemoveEmptyEntries)(0))
