@@ -57,7 +57,7 @@ Module Program
             Console.WriteLine($"{result.Count} row(s)")
             ' The stand-in data source doesn't filter; these are the values the server would filter by.
             Dim sent = ds.Statements.Skip(sentBefore).SelectMany(Function(s) s.Item2).
-                Where(Function(p) p.Value IsNot Nothing AndAlso p.Value IsNot DBNull.Value AndAlso p.Value.ToString <> "")
+                Where(Function(p) Convert.ToString(p.Value) <> "")
             Console.WriteLine("Sent to the data source: " & String.Join(" ", sent.Select(Function(p) $"{p.ParameterName}={p.Value}")))
             Return 0
         Catch ex As Exception
