@@ -127,6 +127,8 @@ Namespace ISHPlugIn
 
 			' Make where clause out of params
 			Dim whereclause As String = String.Join($") {vbNewLine} AND (", From paramPair In paramDict Join field In m_SearchFields On paramPair.Key Equals field.Item1 Select CombineParameters(field.Item3, paramPair))
+			' Without a parameter named like a search field there is no condition, and every row is read.
+			If whereclause = String.Empty Then whereclause = "1 = 1"
 
 			' Values of one parameter are ORed and different parameters are ANDed; the join text
 			' ") AND (" and the outer "WHERE (" ... ")" bracket each group. For example, tuersnr
@@ -259,9 +261,9 @@ Namespace ISHPlugIn
 		End Function
 
 		Private Sub DrawObjects(ByVal tDoc As ISHGDocument)
-			' When the last search collected no elements, nothing is added and no notification is
-			' published.
-			If m_DrawableObjects.Count > 0 Then
+			' When the last search collected no elements or no plan is open, nothing is added and no
+			' notification is published.
+			If m_DrawableObjects.Count > 0 AndAlso tDoc IsNot Nothing Then
 				For Each ershgO As ISHGBase In m_DrawableObjects
 					tDoc.DrawableObjects.Add(ershgO, ershgO.Name)
 				Next
@@ -379,9 +381,9 @@ Namespace ISHPlugIn
 				End If
 			Next
 
-			Dim query As String = $"Select Count(*) As Anzahl FROM(With kosten
+			Dim query As String = $"With kosten
 									AS (
-										Select Case belkst.RKV_ID
+										Select belkst.RKV_ID
 											,belkst.KOSTEN_ID
 											,kst.BEREICH
 											,kst.OGROUP
@@ -394,7 +396,7 @@ Namespace ISHPlugIn
 										)
 										,reinigung
 									AS (
-										Select Case r.RKV_ID
+										Select r.RKV_ID
 											,rk.REINKAT_BEZ
 											,r.RAUM_REIN_INT_EINHEIT
 											,RAUM_REIN_INT
@@ -403,7 +405,7 @@ Namespace ISHPlugIn
 											And vers.Bestand <> 0
 										Left Join T_REINKAT rk ON r.REINKAT_ID = rk.REINKAT_ID
 										)
-									Select Case raum.tuersnr
+									Select Count(*) As Anzahl FROM(Select raum.tuersnr
 										,raum.raumbuchnummer
 										,raum.rkv_id
 										,raum.nutzung
@@ -455,7 +457,7 @@ Namespace ISHPlugIn
 												)
 											)) as Search
 "
-			' Wildcard
+			' Wildcard: the value is a prefix, so a partial room ID counts the rooms it begins.
 			query &= "where " & searchCol & " Like @searchvalue" & vbNewLine
 
 			Dim params = New List(Of DbParameter)
@@ -476,7 +478,7 @@ Namespace ISHPlugIn
 				End If
 			Next
 
-			Params.Add(m_ds.GetNewParameter("@searchvalue", value))
+			Params.Add(m_ds.GetNewParameter("@searchvalue", value & "%"))
 
 			Dim ds As DataTable = m_ds.RunQuery(query, Params.ToArray)
 

@@ -30,6 +30,10 @@ Public Class RoomSearchTests
         Assert.Equal("", values("KSTID0"))
         Assert.Equal(2, result.Count)
         Assert.Equal({"Gehe zu Raum"}, result.Result(0).AssociatedElements.Select(Function(e) e.Name))
+
+        ' Without parameters the WHERE clause still holds a condition.
+        rooms.Search(Nothing)
+        Assert.DoesNotContain("WHERE ( )", LastSql())
     End Sub
 
     <Fact>
@@ -65,6 +69,8 @@ Public Class RoomSearchTests
         ProviderSearch.Search(rooms)
         Assert.Equal({room1, door}, doc.DrawableObjects)
         XMLDoc.CurrentXMLDoc = Nothing
+        ' With no plan open, switching on draws nothing and does not fail.
+        rooms.EnablePlanHighlighting = True
     End Sub
 
     <Fact>
@@ -75,11 +81,13 @@ Public Class RoomSearchTests
 
         Dim match = rooms.SearchStringMatchesSearchPattern("000001-001-001-001-001")
         Assert.Equal("rkv_id", match.Key)
-        Assert.Contains(Data.Statements, Function(s) s.Item1.Contains("where RKV_ID Like @searchvalue") AndAlso s.Item2.Last.Value = "000001-001-001-001-001")
+        Assert.Contains(Data.Statements, Function(s) s.Item1.Contains("where RKV_ID Like @searchvalue") AndAlso s.Item2.Last.Value = "000001-001-001-001-001%")
 
         match = rooms.SearchStringMatchesSearchPattern("1.01")
         Assert.Equal("tuersnr", match.Key)
         Assert.Contains("where TUERSNR Like @searchvalue", LastSql())
+        Assert.StartsWith("With kosten AS ( Select belkst.RKV_ID", LastSql())
+        Assert.DoesNotContain("Select Case", LastSql())
         Assert.Contains(rooms.Parameters, Function(p) p.Name = match.Key)
 
         count.Rows(0)(0) = "0"
