@@ -30,6 +30,8 @@ Namespace ISHPlugIn
 			Dim caseSensitive As Boolean = False
 			' The default "*" lets every row pass the Like test when no "RBez" parameter is given.
 			Dim rbfilter As String = "*"
+			' The floor covering chosen in "RBodBelag" narrows "bodenbelag"; none chosen lets every row pass.
+			Dim bbfilter As String = "*"
 			For Each para As ISearchParameter In Parameter
 				If para.Name = "RBez" Then
 					' Concatenating with "" turns a Nothing value into a String before it is used
@@ -37,6 +39,7 @@ Namespace ISHPlugIn
 					rbfilter = para.Value & ""
 					caseSensitive = para.CaseSensitive
 				End If
+				If para.Name = "RBodBelag" AndAlso para.Value & "" <> "" Then bbfilter = para.Value & ""
 			Next
 
 			Dim res As New SearchResult()
@@ -49,9 +52,9 @@ Namespace ISHPlugIn
 				' match, e.g. filter "Büro*" matches "büro 2".
 				If Not caseSensitive Then v = v.ToLower
 
-				' The pattern is tested against the "nutzung" column, and the whole table is
-				' filtered in memory.
-				If v Like If(caseSensitive, rbfilter, rbfilter.ToLower) Then
+				' The pattern is tested against the "nutzung" column, the floor covering against
+				' "bodenbelag" without regard to case, and the whole table is filtered in memory.
+				If v Like If(caseSensitive, rbfilter, rbfilter.ToLower) AndAlso dr("bodenbelag").ToString.ToLower Like bbfilter.ToLower Then
 					Dim entry = New SearchResultEntryForDataRow(dr, New RKVElement("Raum", dr("rkv_id"), ISHObjectLibrary.ISHObjectType._Raumdaten))
 					res.AddResultEntry(entry)
 				End If

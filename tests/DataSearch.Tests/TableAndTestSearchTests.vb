@@ -24,7 +24,7 @@ Public Class TableAndTestSearchTests
     <Fact>
     Public Sub TestSearchFiltersUsageCaseSensitiveOnlyWhenAsked()
         Host.Start()
-        Hold("QRR_RAUM", {"rkv_id", "nutzung"}, {"R1", "Büro"}, {"R2", "büro 2"}, {"R3", "Lager"})
+        Hold("QRR_RAUM", {"rkv_id", "nutzung", "bodenbelag"}, {"R1", "Büro", "PVC"}, {"R2", "büro 2", "Fliesen"}, {"R3", "Lager", "PVC"})
         Dim test = Provider("TestSearchProvider")
         Param(test, "RBez").Value = "Büro*"
 
@@ -34,5 +34,10 @@ Public Class TableAndTestSearchTests
         Param(test, "RBez").CaseSensitive = True
         Param(test, "RBez").Value = "B*"
         Assert.Equal({"R2"}, ProviderSearch.Search(test, Nothing, True).Result.Select(Function(r) r.GetValue(New ISH.Search.SearchResultColumn("rkv_id", "", GetType(String)))))
+
+        ' The chosen floor covering narrows the rooms.
+        Param(test, "RBez").Value = "*"
+        Param(test, "RBodBelag").Value = "PVC"
+        Assert.Equal({"R1", "R3"}, ProviderSearch.Search(test, Nothing, True).Result.Select(Function(r) r.GetValue(New ISH.Search.SearchResultColumn("rkv_id", "", GetType(String)))))
     End Sub
 End Class
