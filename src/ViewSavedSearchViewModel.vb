@@ -285,6 +285,7 @@ Public Class ViewSavedSearchViewModel
             f.Height = 800
 
             f.ShowDialog()
+            f.Dispose()
             OnRefresh(Nothing)
         Catch ex As Exception
             ISH.LogHandler.ShowError(GetType(ViewSavedSearchViewModel), "Fehler beim Hinzufügen eines Filters.", ex)
@@ -318,11 +319,15 @@ Public Class ViewSavedSearchViewModel
                         If Not filter.FilterValues Is Nothing Then
                             If Not provider.Parameters Is Nothing Then
                                 For Each para As ISH.Search.ISearchParameter In provider.Parameters
-                                    ' Parameters are cleared as in EditFilter, so only values
-                                    ' stored in the selected filter are carried over.
+                                    ' Parameters are cleared as in EditFilter, so only values and
+                                    ' flags stored in the selected filter are carried over.
                                     para.Value = Nothing
+                                    para.IsInverted = False
+                                    para.IsOrConnected = False
                                     If filter.FilterValues.ContainsKey(para.Name) Then
                                         para.Value = filter.FilterValues(para.Name).Value
+                                        para.IsInverted = filter.FilterValues(para.Name).Inverted
+                                        para.IsOrConnected = filter.FilterValues(para.Name).IsOrConnected
                                     End If
                                 Next
                             End If
@@ -350,6 +355,7 @@ Public Class ViewSavedSearchViewModel
                         vm.GenSearch.SetProvider(provider)
                         vm.GenSearch.DisableProvider(True)
                         f.ShowDialog()
+                        f.Dispose()
                     Else
                         MsgBox("Der Suchprovider konnte nicht gefunden werden!" & _
                                 "Stellen Sie sicher das das entsprächende Modul geladen ist.", MsgBoxStyle.Information, "Filter mit Modus...")
