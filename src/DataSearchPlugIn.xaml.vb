@@ -134,6 +134,9 @@ Public Class DataSearchMain
             Me.Surface.DataContext = Me.SurfaceVM
             AddHandler CType(Me.Surface.DataContext, ISHPlugIn.GenericSearchSurfaceViewModel).SelectRKVElement, AddressOf OnSelectRKVElement
             AddHandler CType(Me.Surface.DataContext, ISHPlugIn.GenericSearchSurfaceViewModel).OpenExternalLink, AddressOf OnOpenExternalLink
+            ' Removed first, so a switch of provider does not add them once more.
+            RemoveHandler cbShowOnlyFoundRooms.Checked, AddressOf OnPlanHighlightingChanged
+            RemoveHandler cbShowOnlyFoundRooms.Unchecked, AddressOf OnPlanHighlightingChanged
             AddHandler cbShowOnlyFoundRooms.Checked, AddressOf OnPlanHighlightingChanged
             AddHandler cbShowOnlyFoundRooms.Unchecked, AddressOf OnPlanHighlightingChanged
             ' NaN means auto size, so the surface fills dpSearch.
@@ -234,16 +237,18 @@ Public Class DataSearchMain
             End If
             If DWF <> String.Empty Then
                 'Nachsehen ob das gefuden DWF bereits offen ist
-                If GetDWFPath(XMLDoc.CurrentXMLDoc.XMLPath) <> DWF Then
+                If GetDWFPath(XMLDoc.CurrentXMLDoc?.XMLPath) <> DWF Then
                     'Wenn nicht dann öffnen und warten
                     PlugInManager.Instance.OpenDrawingWaitForNew(DWF)
-                    ' Busy-waits in 50 ms steps until the active document resolves to DWF.
-                    ' DoEvents keeps the message loop running so the drawing can finish opening.
-                    ' There is no other exit condition.
-                    While GetDWFPath(XMLDoc.CurrentXMLDoc.XMLPath) <> DWF
+                    ' Busy-waits in 50 ms steps until the active document resolves to DWF, for at
+                    ' most a minute. DoEvents keeps the message loop running so the drawing can
+                    ' finish opening. A plan still not open then is reported as an error.
+                    Dim waitUntil As Date = Now.AddMinutes(1)
+                    While GetDWFPath(XMLDoc.CurrentXMLDoc?.XMLPath) <> DWF AndAlso Now < waitUntil
                         DoEvents()
                         System.Threading.Thread.Sleep(50)
                     End While
+                    If GetDWFPath(XMLDoc.CurrentXMLDoc?.XMLPath) <> DWF Then Throw New Exception("Der Plan " & DWF & " konnte nicht geöffnet werden.")
                 End If
                 ' The view is zoomed first, then only the first graph object with the same RKV-ID
                 ' is selected.
@@ -270,7 +275,8 @@ Public Class DataSearchMain
     Private Function GetDWFPath(Path As String) As String
         ' Strips these extensions anywhere in the path, then appends ".dwf". For example,
         ' "a.rkvv.gzip" becomes "a.dwf" and "a.dwf.xml" becomes "a.dwf". The result is compared
-        ' with the DWF path of the drawing.
+        ' with the DWF path of the drawing. Without an open document (Nothing) it is empty.
+        If Path Is Nothing Then Return String.Empty
         Return Path.Replace(".rkvv", "").Replace(".gzip", "").Replace(".xml", "").Replace(".rzip", "").Replace(".dwf", "") & ".dwf"
     End Function
 
