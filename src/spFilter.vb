@@ -308,10 +308,11 @@ Public Class spFilter
         Dim result As Boolean = False
         ' Because of the fallback, a search for an unknown mode is cached on the default
         ' sub-filter, where every other unknown mode will read it. If neither filter exists,
-        ' the search is not stored.
+        ' the search is not stored and False is returned.
         Dim filter As spFilter = GetModusFilter(modus)
         If filter IsNot Nothing Then
             filter.CachedSearch = search
+            result = True
         End If
         Return result
     End Function

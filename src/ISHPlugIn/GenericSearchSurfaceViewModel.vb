@@ -340,7 +340,7 @@ Namespace ISHPlugIn
 						For Each col In m_Result.Columns
 							Dim v As String
 							v = Row.GetValue(col).ToString()
-							v = v.Replace(ControlChars.NewLine, " ").Replace(ControlChars.Tab, " ")
+							v = v.Replace(ControlChars.NewLine, " ").Replace(ControlChars.Cr, " ").Replace(ControlChars.Lf, " ").Replace(ControlChars.Tab, " ")
 							If v.Contains("""") Then v = """" & v.Replace("""", """""") & """"
 							sb.Append(v).Append(ControlChars.Tab)
 						Next

@@ -192,8 +192,10 @@ Public Class ProviderSearch
     Public Shared Async Function SearchAsync(ByVal provider As ISearchProvider, Optional ByVal parameters As List(Of ISearchParameter) = Nothing, Optional exactSearch As Boolean = False, Optional ct As Threading.CancellationToken = Nothing) As Task(Of ISearchResultList)
         Try
             ' Search runs as a separate task, so the caller is not blocked while the provider
-            ' searches.
-            Return Await Task.Factory.StartNew(Function() Search(provider, parameters, exactSearch))
+            ' searches. A search cancelled through ct fails instead of returning its result.
+            Dim result = Await Task.Factory.StartNew(Function() Search(provider, parameters, exactSearch), ct)
+            ct.ThrowIfCancellationRequested()
+            Return result
         Catch ex As Exception
             Throw New Exception(ex.ToString)
         End Try
