@@ -134,11 +134,6 @@ Public Class DataSearchMain
             Me.Surface.DataContext = Me.SurfaceVM
             AddHandler CType(Me.Surface.DataContext, ISHPlugIn.GenericSearchSurfaceViewModel).SelectRKVElement, AddressOf OnSelectRKVElement
             AddHandler CType(Me.Surface.DataContext, ISHPlugIn.GenericSearchSurfaceViewModel).OpenExternalLink, AddressOf OnOpenExternalLink
-            ' Removed first, so a switch of provider does not add them once more.
-            RemoveHandler cbShowOnlyFoundRooms.Checked, AddressOf OnPlanHighlightingChanged
-            RemoveHandler cbShowOnlyFoundRooms.Unchecked, AddressOf OnPlanHighlightingChanged
-            AddHandler cbShowOnlyFoundRooms.Checked, AddressOf OnPlanHighlightingChanged
-            AddHandler cbShowOnlyFoundRooms.Unchecked, AddressOf OnPlanHighlightingChanged
             ' NaN means auto size, so the surface fills dpSearch.
             Surface.Width = Double.NaN
             Surface.Height = Double.NaN
