@@ -262,7 +262,7 @@ Public Class DocSearchProvider
             Next
 
 
-            Dim oDataSet As System.Data.DataTable
+            Dim dtDokumente As System.Data.DataTable
             Dim tsql As String
             ' String dates in the filter are read as day-month-year.
             tsql = "set dateformat dmy;" & vbNewLine
@@ -344,15 +344,15 @@ Public Class DocSearchProvider
                 tsql &= tsqlWhere & vbNewLine
             End If
             tsql &= "order by category,word,Datum_Erinnerung" & vbNewLine
-            oDataSet = New System.Data.DataTable
+            dtDokumente = New System.Data.DataTable
             ds.TimeOut = 120
             If tsqlWhere <> String.Empty Then
-                oDataSet = ds.RunQuery(tsql, Params.ToArray)
+                dtDokumente = ds.RunQuery(tsql, Params.ToArray)
             Else
-                oDataSet = ds.RunQuery(tsql)
+                dtDokumente = ds.RunQuery(tsql)
             End If
 
-            For Each dr As DataRow In oDataSet.Rows
+            For Each dr As DataRow In dtDokumente.Rows
                 ' Only rows with an empty wirtschaftskoerper and a known LIEGID are filled in.
                 If dr.Item("wirtschaftskoerper").ToString = String.Empty AndAlso Not IsDBNull(dr.Item("liegid")) AndAlso dictLiegData.ContainsKey(dr.Item("liegid")) Then
                     dr.Item("wirtschaftskoerper") = dictLiegData.Item(dr.Item("liegid"))("Wirtschaftskoerper").ToString
@@ -364,7 +364,7 @@ Public Class DocSearchProvider
                     End If
                 End If
             Next
-            Return oDataSet
+            Return dtDokumente
         Catch ex As Exception
             ' Shows the error as well as logging it, then returns Nothing.
             MsgBox("Fehler beim Auslesen der Dokumente. " & vbNewLine & ex.Message, MsgBoxStyle.Critical)

@@ -174,7 +174,7 @@ Namespace ISHPlugIn
 
 			' All split values go into one flat array. Their names stay distinct because each is
 			' the parameter name plus its index.
-			Dim ds = m_ds.RunQuery(query, paramDict.SelectMany(Function(pair) pair.Value).ToArray)
+			Dim dt = m_ds.RunQuery(query, paramDict.SelectMany(Function(pair) pair.Value).ToArray)
 
 			Dim doc As ISHGDocument = Nothing
 			Dim graphObjects As Dictionary(Of String, List(Of ISHGBase)) = Nothing
@@ -191,7 +191,7 @@ Namespace ISHPlugIn
 
 			m_DrawableObjects.Clear()
 
-			For Each row As DataRow In ds.Rows
+			For Each row As DataRow In dt.Rows
 				Dim raumId As String = row("rkv_id")
 				Dim liegID As String = raumId
 
@@ -264,8 +264,8 @@ Namespace ISHPlugIn
 			' When the last search collected no elements or no plan is open, nothing is added and no
 			' notification is published.
 			If m_DrawableObjects.Count > 0 AndAlso tDoc IsNot Nothing Then
-				For Each ershgO As ISHGBase In m_DrawableObjects
-					tDoc.DrawableObjects.Add(ershgO, ershgO.Name)
+				For Each graphObject As ISHGBase In m_DrawableObjects
+					tDoc.DrawableObjects.Add(graphObject, graphObject.Name)
 				Next
 				Dim eBez As String = "Beschriften"
 				Dim eStyle As String = "Eigenschaftenfärbung"
@@ -313,24 +313,24 @@ Namespace ISHPlugIn
 			tableDict.Add("tuersnr", {"*"})
 
 			Dim res As KeyValuePair(Of String, String())
-			Dim tCounter As Integer = 0
-			Dim fkp As KeyValuePair(Of String, String())
+			Dim maxCount As Integer = 0
+			Dim bestMatch As KeyValuePair(Of String, String())
 
 			For Each kvp In tableDict
 				For Each searchPattern In kvp.Value
 					If searchString Like searchPattern Then
-						Dim tmp As Integer = GetValueCount(kvp.Key, searchString, Parameters)
+						Dim count As Integer = GetValueCount(kvp.Key, searchString, Parameters)
 
-						If tmp > tCounter Or tCounter = 0 Then
-							fkp = kvp
-							tCounter = tmp
+						If count > maxCount Or maxCount = 0 Then
+							bestMatch = kvp
+							maxCount = count
 						End If
 					End If
 				Next
 			Next
 
-			If tCounter > 0 Then
-				res = fkp
+			If maxCount > 0 Then
+				res = bestMatch
 			Else
 				res = New KeyValuePair(Of String, String())
 			End If
@@ -480,11 +480,11 @@ Namespace ISHPlugIn
 
 			Params.Add(m_ds.GetNewParameter("@searchvalue", value & "%"))
 
-			Dim ds As DataTable = m_ds.RunQuery(query, Params.ToArray)
+			Dim dt As DataTable = m_ds.RunQuery(query, Params.ToArray)
 
 			' An empty or missing result returns 0.
-			If ds IsNot Nothing AndAlso ds.Rows.Count > 0 Then
-				res = CInt(ds.Rows.Item(0)(0))
+			If dt IsNot Nothing AndAlso dt.Rows.Count > 0 Then
+				res = CInt(dt.Rows.Item(0)(0))
 			End If
 
 			Return res
