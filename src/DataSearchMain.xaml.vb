@@ -125,15 +125,13 @@ Public Class DataSearchMain
             If TypeOf provider Is ISHPlugIn.EmptyProvider Then Return
 
             Me.Surface = New GenericSearchSurface
-            Dim VMSurface = New ISHPlugIn.GenericSearchSurfaceViewModel(Me.m_ds, provider, Me.Surface)
-
-            Me.SurfaceVM = VMSurface
+            Me.SurfaceVM = New ISHPlugIn.GenericSearchSurfaceViewModel(Me.m_ds, provider, Me.Surface)
 
 
             If Me.InSave Then Me.Surface.InSave = Visibility.Collapsed
             Me.Surface.DataContext = Me.SurfaceVM
-            AddHandler CType(Me.Surface.DataContext, ISHPlugIn.GenericSearchSurfaceViewModel).SelectRKVElement, AddressOf OnSelectRKVElement
-            AddHandler CType(Me.Surface.DataContext, ISHPlugIn.GenericSearchSurfaceViewModel).OpenExternalLink, AddressOf OnOpenExternalLink
+            AddHandler Me.SurfaceVM.SelectRKVElement, AddressOf OnSelectRKVElement
+            AddHandler Me.SurfaceVM.OpenExternalLink, AddressOf OnOpenExternalLink
             ' NaN means auto size, so the surface fills dpSearch.
             Surface.Width = Double.NaN
             Surface.Height = Double.NaN

@@ -103,7 +103,7 @@ Public Class DocSearchProvider
             tSQLWHere &= " and categoryid not in (" & ISH.BLL.Documents.DocumentHelper.ExcludedCatIdsString & ")"
 
             ' The filter is appended after "where 1=1", so it must begin with "and".
-            If Not tSQLWHere.ToString().ToLower().StartsWith(" and") Then
+            If Not tSQLWHere.ToLower().StartsWith(" and") Then
                 tSQLWHere = " and " & tSQLWHere
             End If
             ' Passing True skips the laufzeitbis condition, so expired documents are included.
@@ -344,7 +344,6 @@ Public Class DocSearchProvider
                 tsql &= tsqlWhere & vbNewLine
             End If
             tsql &= "order by category,word,Datum_Erinnerung" & vbNewLine
-            dtDokumente = New System.Data.DataTable
             ds.TimeOut = 120
             If tsqlWhere <> String.Empty Then
                 dtDokumente = ds.RunQuery(tsql, Params.ToArray)

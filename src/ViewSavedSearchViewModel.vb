@@ -75,7 +75,7 @@ Public Class ViewSavedSearchViewModel
                     spNewFilter.Groups = New List(Of Integer)
                     ' A stored "1,2,5" becomes {1, 2, 5}; null or empty gives an empty list, and
                     ' any entry that isn't a whole number makes Integer.Parse throw.
-                    If Not groups = String.Empty Then spNewFilter.Groups = groups.Split(CChar(",")).Select(Function(x) Integer.Parse(x)).ToList
+                    If Not groups = String.Empty Then spNewFilter.Groups = groups.Split(","c).Select(Function(x) Integer.Parse(x)).ToList
 
                     dict.Add(row("UID"), spNewFilter)
                 End If

@@ -85,11 +85,9 @@ Namespace ISHPlugIn
 				For Each param In m_Provider.Parameters
 					Select Case param.SearchType
 						Case SearchTypeEnum.String
-							Dim pv As New ParameterViewText(param)
-							m_ViewParameters.Add(pv)
+							m_ViewParameters.Add(New ParameterViewText(param))
 						Case SearchTypeEnum.AutoComplete, SearchTypeEnum.Selection
-							Dim pv As New ParameterViewSelection(param)
-							m_ViewParameters.Add(pv)
+							m_ViewParameters.Add(New ParameterViewSelection(param))
 						Case SearchTypeEnum.Boolean
 							'CheckBox
 							m_ViewParameters.Add(New ParameterViewCheckBox(param))
@@ -360,7 +358,7 @@ Namespace ISHPlugIn
 		Private Sub OnSave()
 			Try
 				' Saved searches go to the first data source of the active project, not to m_ds.
-				Dim dsMain As ISHDataSource = CType(CType(XMLProject.ActiveProject.DataSources(0), ISHDataSource), ISHDataSource)
+				Dim dsMain As ISHDataSource = CType(XMLProject.ActiveProject.DataSources(0), ISHDataSource)
 				Dim provParams = ProviderSearch.ViewParametersToProviderParams(m_ViewParameters)
 
 				Dim vm As New SaveSearchViewModel(dsMain, m_Provider, provParams, Me.ExactSearch)
@@ -377,7 +375,7 @@ Namespace ISHPlugIn
 
 		Private Sub OnShowFilters()
 			Try
-				Dim dsMain As ISHDataSource = CType(CType(XMLProject.ActiveProject.DataSources(0), ISHDataSource), ISHDataSource)
+				Dim dsMain As ISHDataSource = CType(XMLProject.ActiveProject.DataSources(0), ISHDataSource)
 
 				Dim vm As New ViewSavedSearchViewModel(dsMain)
 				Dim dlg = FDialog.CreateDialog(Of ViewSavedSearch)("Filter...", m_Container)

@@ -267,10 +267,8 @@ Namespace ISHPlugIn
 				For Each graphObject As ISHGBase In m_DrawableObjects
 					tDoc.DrawableObjects.Add(graphObject, graphObject.Name)
 				Next
-				Dim eBez As String = "Beschriften"
-				Dim eStyle As String = "Eigenschaftenfärbung"
-				PlugInManager.Instance.PublishInformation(eStyle, Name, Nothing, Nothing)
-				PlugInManager.Instance.PublishInformation(eBez, Name, Nothing, Nothing)
+				PlugInManager.Instance.PublishInformation("Eigenschaftenfärbung", Name, Nothing, Nothing)
+				PlugInManager.Instance.PublishInformation("Beschriften", Name, Nothing, Nothing)
 			End If
 		End Sub
 
@@ -290,9 +288,9 @@ Namespace ISHPlugIn
 		Public Function SplitParameter(ByVal param As ISearchParameter) As IEnumerable(Of DbParameter)
 			If param IsNot Nothing Then
 				If param.Value Is Nothing Then
-					Return New DbParameter() {m_ds.GetNewParameter($"{param.Name}0", CType("", Object))}
+					Return New DbParameter() {m_ds.GetNewParameter($"{param.Name}0", "")}
 				Else
-					Return param.Value.ToString.Split(";").Select(Function(paramval, i) m_ds.GetNewParameter($"{param.Name}{i}", paramval.ToString.Replace("*", "%")))
+					Return param.Value.ToString.Split(";").Select(Function(paramval, i) m_ds.GetNewParameter($"{param.Name}{i}", paramval.Replace("*", "%")))
 				End If
 			Else
 				Return New List(Of DbParameter)
