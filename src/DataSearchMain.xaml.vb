@@ -330,18 +330,18 @@ Public Class DataSearchMain
                 ' earlier provider keeps it. parprov starts as the first item, the EmptyProvider
                 ' that LoadProviders inserts at index 0, so when nothing matches it stays empty
                 ' and the search below is skipped.
-                For Each un As SearchProviderBase In ali
-                    Dim pval As KeyValuePair(Of String, String()) = un.SearchStringMatchesSearchPattern(cleantext)
-                    If parprov Is Nothing Then parprov = un
+                For Each provider As SearchProviderBase In ali
+                    Dim pval As KeyValuePair(Of String, String()) = provider.SearchStringMatchesSearchPattern(cleantext)
+                    If parprov Is Nothing Then parprov = provider
 
                     If pval.Value IsNot Nothing Then
                         If parval.Value Is Nothing Then
                             parval = pval
-                            parprov = un
+                            parprov = provider
                         Else
                             If pval.Value.Count > parval.Value.Count Then
                                 parval = pval
-                                parprov = un
+                                parprov = provider
                             End If
                         End If
                     End If
